@@ -7,6 +7,7 @@ Namespace My
 
         Private Shared defaultInstance As MySettings = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New MySettings()), MySettings)
 
+#If _MyType = "WindowsForms" Then
         Private Shared addedHandler As Boolean
 
         Private Shared addedHandlerLockObject As New Object
@@ -17,9 +18,11 @@ Namespace My
                 My.Settings.Save()
             End If
         End Sub
+#End If
 
         Public Shared ReadOnly Property [Default]() As MySettings
             Get
+#If _MyType = "WindowsForms" Then
                 If Not addedHandler Then
                     SyncLock addedHandlerLockObject
                         If Not addedHandler Then
@@ -28,8 +31,18 @@ Namespace My
                         End If
                     End SyncLock
                 End If
+#End If
                 Return defaultInstance
             End Get
         End Property
     End Class
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute()>
+    Friend Module MySettingsProperty
+        Friend ReadOnly Property Settings() As Global.TALMEBEX.Infrastructure.Shell.My.MySettings
+            Get
+                Return Global.TALMEBEX.Infrastructure.Shell.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace
