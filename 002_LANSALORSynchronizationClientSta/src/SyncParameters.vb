@@ -137,12 +137,14 @@ Public Class SyncParameters
             localMasterSAConnectionString = ConfigurationManager.AppSettings("localMasterSAConnectionString")
             ' The sync settings file lives in the parent of the startup folder, while the temp,
             ' log and FFID backup paths sit under the startup folder itself.
-            syncSettingsFile = Directory.GetParent(Windows.Forms.Application.StartupPath).ToString & "\" & ConfigurationManager.AppSettings("SyncSettingsFile")
-            TempFilePath = Application.StartupPath & "\SyncTemp\"
-            LogFilePath = Application.StartupPath & "\SyncLog\"
+            ' The folders are joined with the platform's separator: Mono's directory and
+            ' file-existence calls do not map backslashes.
+            syncSettingsFile = Path.Combine(Directory.GetParent(Windows.Forms.Application.StartupPath).ToString, ConfigurationManager.AppSettings("SyncSettingsFile"))
+            TempFilePath = Path.Combine(Application.StartupPath, "SyncTemp") & Path.DirectorySeparatorChar
+            LogFilePath = Path.Combine(Application.StartupPath, "SyncLog") & Path.DirectorySeparatorChar
             LogFileName = ConfigurationManager.AppSettings("LogFile")
-            FFIDBackupFIle = Application.StartupPath & "\" & ConfigurationManager.AppSettings("FFIDBackupFile")
-            DatabaseBackupFilePath = "C:\TALMEBEX DBBackup\"
+            FFIDBackupFIle = Path.Combine(Application.StartupPath, ConfigurationManager.AppSettings("FFIDBackupFile"))
+            DatabaseBackupFilePath = Path.Combine(Path.GetPathRoot(Application.StartupPath), "TALMEBEX DBBackup") & Path.DirectorySeparatorChar
             DatabaseBackupFile = DatabaseBackupFilePath & ConfigurationManager.AppSettings("DBBackupFile")
 
             'instanceName
