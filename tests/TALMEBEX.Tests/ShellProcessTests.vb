@@ -1,0 +1,74 @@
+Imports System.Diagnostics
+
+''' <summary>
+''' The shell's jobs that end its process, run in a process of their own; the windows they show are
+''' found and answered with xdotool on the test's X display.
+''' </summary>
+Public Class ShellProcessTests
+
+    Private Shared Function Run(ByVal program As String, ByVal arguments As String) As String
+        Dim xdotool As Process = Process.Start(New ProcessStartInfo(program, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim output As String = xdotool.StandardOutput.ReadToEnd()
+        xdotool.WaitForExit()
+        Return output
+    End Function
+
+    Private Shared Function WindowShown(ByVal title As String) As Boolean
+        For i As Integer = 1 To 150
+            If Run("xdotool", "search --name ""^" & title & "$""").Trim().Length > 0 Then Return True
+            Thread.Sleep(200)
+        Next
+        Return False
+    End Function
+
+    Private Shared Function StartShell(ByVal program As String, ByVal workingFolder As String) As Process
+        Return Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, program) & """") With {
+                             .UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = workingFolder})
+    End Function
+
+    Private Shared Function FolderWithSsoConfig(ByVal json As String) As String
+        Dim folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(Path.Combine(folder, "SSOConfig.json"), json)
+        Return folder
+    End Function
+
+    <Fact>
+    Public Sub UnhandledExceptionIsLoggedThenSignOffAndReleaseEDISEndTheProgram()
+        Dim log As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ErrorLog.txt")
+        File.Delete(log)
+        Using shell As Process = StartShell("ShellCrashDriver.exe", AppDomain.CurrentDomain.BaseDirectory)
+            Assert.True(WindowShown("Session Termination Event"))
+            Run("xdotool", "search --name ""^Session Termination Event$"" windowfocus --sync key Return")
+            Dim output As String = shell.StandardOutput.ReadToEnd()
+            Assert.True(shell.WaitForExit(20000))
+            Assert.Equal({"SignOff", "ReleaseEDIS"}, output.Split({vbLf, vbCr}, StringSplitOptions.RemoveEmptyEntries))
+        End Using
+        Assert.Matches("^Group 1 .*\n.*InvalidOperationException: Driver fault on the UI thread", File.ReadAllText(log))
+    End Sub
+
+    <Fact>
+    Public Sub FailedSsoSignInEndsBeforeTheShellStarts()
+        Dim folder As String = FolderWithSsoConfig("{""ServiceURL"":""http://127.0.0.1:9/"",""ClientId"":""wic"",""SecretKey"":""s"",""RedirectURL"":""http://127.0.0.1:9/callback""}")
+        Using shell As Process = StartShell("TALMEBEXInfrastructureShell.exe", folder)
+            Assert.True(WindowShown("Authentication Failed"))
+            Run("xdotool", "search --name ""^Authentication Failed$"" windowfocus --sync key Return")
+            Assert.True(shell.WaitForExit(20000))
+            Assert.Equal(0, shell.ExitCode)
+        End Using
+        Assert.Equal("", Run("xdotool", "search --name ""^TALMEBEX WIC Application$""").Trim())
+    End Sub
+
+    <Fact>
+    Public Sub UnreadableSsoConfigIsSkipped()
+        Using shell As Process = StartShell("TALMEBEXInfrastructureShell.exe", FolderWithSsoConfig("not json"))
+            Try
+                Assert.True(WindowShown("TALMEBEX WIC Application"))
+            Finally
+                shell.Kill()
+                shell.WaitForExit()
+            End Try
+        End Using
+    End Sub
+
+End Class
