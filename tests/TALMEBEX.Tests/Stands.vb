@@ -1,4 +1,5 @@
 Imports System.Diagnostics
+Imports System.Data
 Imports LANSALOR.SynchronizationClient.Startup
 
 ''' <summary>
@@ -8,12 +9,22 @@ Imports LANSALOR.SynchronizationClient.Startup
 Public Class SyncFixture
     Implements IDisposable
 
-    Private ReadOnly _sqlServer As Process
+    Private _sqlServer As Process
 
     Public Shared ReadOnly Arguments As String() = {"12", "alopez", "9d5ed678-fe57-4cca-b4d3-6f1a8a2e3c21", "3", Guid.Empty.ToString(), "TALMEBEX.exe",
                                                     "False", "False", "3f2504e0-4f89-11d3-9a0c-0305e82c3301", "False", "PROD", "LAPTOP1", "CDP"}
 
     Public Sub New()
+        Start()
+    End Sub
+
+    ''' <summary>
+    ''' A fresh start: a new SQL Server data folder (master only, sa's first password) and a new copy
+    ''' of the sample server folder.
+    ''' </summary>
+    Public Sub Start()
+        If _sqlServer IsNot Nothing Then Dispose()
+        SqlClient.SqlConnection.ClearAllPools()
         Dim baseFolder As String = AppDomain.CurrentDomain.BaseDirectory
         Directory.SetCurrentDirectory(baseFolder)
         If Directory.Exists("TestServer") Then Directory.Delete("TestServer", True)
@@ -54,7 +65,12 @@ End Class
 ''' </summary>
 Public Module Dialogs
 
-    Public Function Answering(ByVal action As Action) As List(Of String)
+    ''' <summary>
+    ''' Runs an action while answering every modal window it shows: a message box with the button
+    ''' named answer (closed when it has none), any other dialog closed. Returns the windows' types
+    ''' and captions.
+    ''' </summary>
+    Public Function Answering(ByVal action As Action, Optional ByVal answer As String = Nothing) As List(Of String)
         Dim texts As New List(Of String)
         Dim running As Boolean = True
         Dim closer As New Thread(
@@ -62,11 +78,16 @@ Public Module Dialogs
                 While running
                     Thread.Sleep(200)
                     For Each form As Form In Application.OpenForms.Cast(Of Form)().ToArray()
-                        If form.GetType().Name.Contains("MessageBox") AndAlso form.Visible Then
+                        If form.Modal AndAlso form.Visible AndAlso form.IsHandleCreated AndAlso form.Tag Is Nothing Then
+                            form.Tag = "answered"
                             SyncLock texts
-                                texts.Add(String.Join(" ", form.Controls.Cast(Of Control)().Select(Function(c) c.Text)) & " " & form.Text)
+                                texts.Add(form.GetType().Name & ": " & form.Text)
                             End SyncLock
-                            form.BeginInvoke(New Action(Sub() form.Close()))
+                            Dim button As Button = form.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = answer)
+                            Dim target As Form = form
+                            form.BeginInvoke(New Action(Sub()
+                                                            If button IsNot Nothing Then button.PerformClick() Else target.Close()
+                                                        End Sub))
                         End If
                     Next
                 End While

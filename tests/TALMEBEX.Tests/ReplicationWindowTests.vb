@@ -1,0 +1,135 @@
+Imports System.Data.SqlClient
+Imports LANSALOR.SynchronizationClient.Startup
+
+''' <summary>
+''' The replication window's jobs, run on a UI thread of their own as the program shows it.
+''' </summary>
+<Collection("Sync")>
+Public Class ReplicationWindowTests
+
+    Private ReadOnly _fixture As SyncFixture
+
+    Public Sub New(ByVal fixture As SyncFixture)
+        _fixture = fixture
+    End Sub
+
+    Private Shared Function ShowWindow() As WICReplication
+        Dim window As WICReplication = Nothing
+        Dim shown As New ManualResetEventSlim
+        Dim ui As New Thread(Sub()
+                                 window = New WICReplication()
+                                 AddHandler window.Shown, Sub() shown.Set()
+                                 Application.Run(window)
+                             End Sub)
+        ui.SetApartmentState(ApartmentState.STA)
+        ui.IsBackground = True
+        ui.Start()
+        Assert.True(shown.Wait(20000))
+        Return window
+    End Function
+
+    Private Shared Function Click(ByVal window As Form, ByVal control As Object, ByVal answer As String) As List(Of String)
+        Return Dialogs.Answering(Sub() window.Invoke(New Action(Sub() CallByName(control, "PerformClick", CallType.Method))), answer)
+    End Function
+
+    Private Shared Function SyncRecord() As String
+        Return File.ReadAllText(Path.Combine("TestServer", "SyncRecords", SyncParameters.LapTopSyncId.ToString() & ".txt"))
+    End Function
+
+    ''' <summary>
+    ''' First activation with the sample key, then a Download Only, as the program runs them.
+    ''' </summary>
+    Private Shared Sub ActivateAndDownload()
+        SyncParameters.syncSettingsFile = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        SyncParameters.CheckLocalMasterDatabase()
+        SyncParameters.CheckLocalWICDatabase()
+        Dialogs.Answering(Sub() SyncController.ValidateLaptop("WIC-7421-DEMO", New LaptopInitialization(False), False))
+        Dim download As New Download(New WICReplication())
+        download.DownloadFile()
+        download.UnzipFolder()
+        download.CreateDatabase()
+        download.LoadDatabaseObjects()
+        download.InsertData()
+        SyncParameters.FirstTimeSync = False
+    End Sub
+
+    <Fact>
+    Public Sub DisplayFFIDsBeforeAnyDownloadSaysToDownloadFirst()
+        _fixture.Start()
+        Dim shown As List(Of String) = Dialogs.Answering(Sub() Call New FFIDList().Show())
+        Assert.Contains(shown, Function(t) t.EndsWith("Display FFIDs Failed"))
+        Assert.Contains("Failed to display the FFIDs", SyncRecord())
+    End Sub
+
+    <Fact>
+    Public Sub NewApplicationVersionIsFoundAgainstTheServedVersion()
+        SyncParameters.AppVersionCode = "1.0.0.0"
+        Assert.False(New Download(Nothing).CheckForNewAppVersion())
+        Assert.False(New DownloadApplication().CheckForNewAppVersion())
+        SyncParameters.AppVersionCode = "0.9.0.0"
+        Assert.True(New Download(Nothing).CheckForNewAppVersion())
+        Assert.True(New DownloadApplication().CheckForNewAppVersion())
+    End Sub
+
+    <Fact>
+    Public Sub CancelWhileWaitingForTheDownloadWindowEndsTheSession()
+        _fixture.Start()
+        File.WriteAllText(Path.Combine("TestServer", "Schedule.txt"), "1.00:00:00;1.01:00:00")
+        Assert.Equal(CByte(0), SyncController.RevalidateLaptop("WIC-7421-DEMO"))
+        SyncParameters.FirstTimeSync = True
+        Dim window As WICReplication = ShowWindow()
+
+        Click(window, window.synchronizeButton, Nothing)
+        Assert.StartsWith("Waiting for download window to start at", window.statusLabel.Text)
+        Assert.True(window.cancelProcessButton.Enabled)
+
+        Click(window, window.cancelProcessButton, "Yes")
+        Dialogs.Answering(Sub() Thread.Sleep(3000))
+        Assert.Equal("Synchronization cancelled!", window.statusLabel.Text)
+        Assert.Contains("Synchronization cancelled by user", SyncRecord())
+        Assert.Contains("9d5ed678-fe57-4cca-b4d3-6f1a8a2e3c21;I", File.ReadAllText(Path.Combine("TestServer", "Sessions.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub BackupBeforeASyncIsWhatRestoreBringsBack()
+        _fixture.Start()
+        ActivateAndDownload()
+        Dim window As WICReplication = ShowWindow()
+        If File.Exists(SyncParameters.DatabaseBackupFile) Then File.Delete(SyncParameters.DatabaseBackupFile)
+        Click(window, window.mnuRestore, "Yes")
+        Assert.Contains("No backup file exists to restore WIC Database", SyncRecord())
+
+        ' Upload Only: the active user is confirmed, the database is backed up first.
+        window.Invoke(New Action(Sub() window.uploadRadioButton.Checked = True))
+        Dim shown As List(Of String) = Click(window, window.synchronizeButton, "Yes")
+        Dialogs.Answering(Sub() Thread.Sleep(3000), "OK")
+        Assert.True(File.Exists(SyncParameters.DatabaseBackupFile))
+        Assert.Contains("Local Database WIC backed up successfully", SyncRecord())
+
+        Using c As New SqlConnection(SyncController.GetAutoGeneratedWICConnectSting())
+            c.Open()
+            Call New SqlCommand("DELETE FROM FoodPackage", c).ExecuteNonQuery()
+        End Using
+        SqlConnection.ClearAllPools()
+        Click(window, window.mnuRestore, "Yes")
+        Assert.Contains("Local Database WIC restored with previous backed up version successfully", SyncRecord())
+        Using c As New SqlConnection(SyncController.GetAutoGeneratedWICConnectSting())
+            c.Open()
+            Assert.Equal(7, Convert.ToInt32(New SqlCommand("SELECT COUNT(*) FROM FoodPackage", c).ExecuteScalar()))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PreviousLogAndLogDetailsAreShownFromTheWindow()
+        Dim window As WICReplication = ShowWindow()
+        SyncParameters.LogFilePath = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Dim shown As List(Of String) = Click(window, window.viewPrevLogMenuItem, "OK")
+        Assert.Single(shown)
+        Assert.StartsWith("MessageBox", shown(0))
+
+        SyncLogger.SaveLogToFile()
+        Assert.Contains(Click(window, window.viewPrevLogMenuItem, Nothing), Function(t) t.StartsWith("ViewLog"))
+        Assert.Contains(Click(window, window.showLogButon, Nothing), Function(t) t.StartsWith("LogDetails"))
+    End Sub
+
+End Class
