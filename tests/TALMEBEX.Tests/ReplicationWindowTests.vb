@@ -37,6 +37,13 @@ Public Class ReplicationWindowTests
     End Function
 
     ''' <summary>
+    ''' A sync ends with its final report, then the session's deactivation.
+    ''' </summary>
+    Private Shared Function SessionEnded() As Boolean
+        Return File.ReadAllText(Path.Combine("TestServer", "Sessions.txt")).Contains(";I")
+    End Function
+
+    ''' <summary>
     ''' First activation with the sample key, then a Download Only, as the program runs them.
     ''' </summary>
     Private Shared Sub ActivateAndDownload()
@@ -136,7 +143,7 @@ Public Class ReplicationWindowTests
         Dim window As WICReplication = ShowWindow()
         Assert.True(window.fullRadioButton.Checked)
         Click(window, window.synchronizeButton, "Yes")
-        Dialogs.Answering(Sub() SpinWait.SpinUntil(Function() SyncRecord().Contains("DOWNLOAD "), 60000), "OK")
+        Dialogs.Answering(Sub() SpinWait.SpinUntil(AddressOf SessionEnded, 60000), "OK")
         Dim record As String = SyncRecord()
         Assert.True(record.IndexOf("Upload - Successfully Uploaded 1 of 1 deltas") < record.IndexOf("Entered in Download Window, Starting Download"))
         Assert.Contains("Download - Download complete", record)
@@ -150,7 +157,7 @@ Public Class ReplicationWindowTests
         Dim window As WICReplication = ShowWindow()
         window.Invoke(New Action(Sub() window.downloadRadioButton.Checked = True))
         Click(window, window.mnuNoWaitNoMax, "Yes")
-        Dialogs.Answering(Sub() SpinWait.SpinUntil(Function() SyncRecord().Contains("DOWNLOAD "), 60000), "OK")
+        Dialogs.Answering(Sub() SpinWait.SpinUntil(AddressOf SessionEnded, 60000), "OK")
         Assert.True(SyncParameters.NoMaxConnection)
         Assert.Contains("Starting No Wait And No Multiple Connections (Bypass Sync Scheduler) Synchronization", SyncRecord())
         Assert.Contains("Download - copied 7 row(s) for FoodPackage", SyncRecord())
@@ -175,8 +182,7 @@ Public Class ReplicationWindowTests
         Dim window As WICReplication = ShowWindow()
         SyncParameters.LogFilePath = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
         Dim shown As List(Of String) = Click(window, window.viewPrevLogMenuItem, "OK")
-        Assert.Single(shown)
-        Assert.StartsWith("MessageBox", shown(0))
+        Assert.Equal({"MessageBoxForm: "}, shown)
 
         SyncLogger.SaveLogToFile()
         Assert.Contains(Click(window, window.viewPrevLogMenuItem, Nothing), Function(t) t.StartsWith("ViewLog"))

@@ -1,25 +1,31 @@
 Imports System.Diagnostics
 
 ''' <summary>
-''' The shell's jobs that end its process, run in a process of their own; the windows they show are
-''' found and answered with xdotool on the test's X display.
+''' Finds and answers the windows of another process with xdotool on the test's X display.
 ''' </summary>
-Public Class ShellProcessTests
+Public Module XWindows
 
-    Private Shared Function Run(ByVal program As String, ByVal arguments As String) As String
+    Public Function Run(ByVal program As String, ByVal arguments As String) As String
         Dim xdotool As Process = Process.Start(New ProcessStartInfo(program, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         Dim output As String = xdotool.StandardOutput.ReadToEnd()
         xdotool.WaitForExit()
         Return output
     End Function
 
-    Private Shared Function WindowShown(ByVal title As String) As Boolean
+    Public Function WindowShown(ByVal title As String) As Boolean
         For i As Integer = 1 To 150
             If Run("xdotool", "search --name ""^" & title & "$""").Trim().Length > 0 Then Return True
             Thread.Sleep(200)
         Next
         Return False
     End Function
+
+End Module
+
+''' <summary>
+''' The shell's jobs that end its process, run in a process of their own.
+''' </summary>
+Public Class ShellProcessTests
 
     Private Shared Function StartShell(ByVal program As String, ByVal workingFolder As String) As Process
         Return Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, program) & """") With {
@@ -50,13 +56,14 @@ Public Class ShellProcessTests
     <Fact>
     Public Sub FailedSsoSignInEndsBeforeTheShellStarts()
         Dim folder As String = FolderWithSsoConfig("{""ServiceURL"":""http://127.0.0.1:9/"",""ClientId"":""wic"",""SecretKey"":""s"",""RedirectURL"":""http://127.0.0.1:9/callback""}")
+        Dim shellWindowsBefore As String = Run("xdotool", "search --name ""^TALMEBEX WIC Application$""")
         Using shell As Process = StartShell("TALMEBEXInfrastructureShell.exe", folder)
             Assert.True(WindowShown("Authentication Failed"))
             Run("xdotool", "search --name ""^Authentication Failed$"" windowfocus --sync key Return")
             Assert.True(shell.WaitForExit(20000))
             Assert.Equal(0, shell.ExitCode)
         End Using
-        Assert.Equal("", Run("xdotool", "search --name ""^TALMEBEX WIC Application$""").Trim())
+        Assert.Equal(shellWindowsBefore, Run("xdotool", "search --name ""^TALMEBEX WIC Application$"""))
     End Sub
 
     <Fact>

@@ -83,6 +83,7 @@ Public Class SyncJobTests
             c.Open()
             For Each delta As Object() In {New Object() {"StaffDataSetEntity", New TALMEBEX.Services.Operations.BusinessObjects.StaffDatasetEntity()},
                                            New Object() {"AddEBA", New TALMEBEX.Services.CDPEBTHost.BusinessObjects.EBAEntity()},
+                                           New Object() {"UpdateEBA", New TALMEBEX.Services.XeroxEBTHost.BusinessObjects.EBAEntity()},
                                            New Object() {"UnknownDataSet", New TALMEBEX.Services.CDPEBTHost.BusinessObjects.EBAEntity()}}
                 Dim insert As New SqlCommand("INSERT INTO LaptopDiffgram (ID, DataSetNm, DatasetVersion, Diffgram, InsertDt) VALUES (@id, @name, '1', @diffgram, @at)", c)
                 insert.Parameters.AddWithValue("@id", Guid.NewGuid())
@@ -93,11 +94,14 @@ Public Class SyncJobTests
             Next
         End Using
         SyncParameters.FinalReport.Clear()
+        SyncParameters.DeliveryHost = " xerox "
         Dialogs.Answering(Sub() Call New Upload(replication).StartUpload())
         Assert.Equal(1, Count("LaptopDiffgram"))
-        Assert.Contains("Only 2 deltas were uploaded out of 3", SyncParameters.FinalReport.ToString())
+        Assert.Contains("Only 3 deltas were uploaded out of 4", SyncParameters.FinalReport.ToString())
         Assert.Single(Directory.GetFiles(Path.Combine("TestServer", "Received", "OperationService", "Staff")))
-        Assert.Equal(2, Directory.GetFiles(Path.Combine("TestServer", "Received", "SystemAdminService", "DiffgramArchive")).Length)
+        Assert.Single(Directory.GetFiles(Path.Combine("TestServer", "Received", "CDPEBTHost", "AddEBA")))
+        Assert.Single(Directory.GetFiles(Path.Combine("TestServer", "Received", "XeroxEBTHost", "UpdateEBA")))
+        Assert.Equal(3, Directory.GetFiles(Path.Combine("TestServer", "Received", "SystemAdminService", "DiffgramArchive")).Length)
     End Sub
 
     Private Shared Function Compress(ByVal value As Object) As Byte()
