@@ -37,7 +37,7 @@ Public Class SyncFixture
         SyncParameters.initializeParameters(Arguments)
     End Sub
 
-    Private Shared Sub CopyFolder(ByVal source As String, ByVal target As String)
+    Public Shared Sub CopyFolder(ByVal source As String, ByVal target As String)
         Directory.CreateDirectory(target)
         For Each file As String In Directory.GetFiles(source)
             IO.File.Copy(file, Path.Combine(target, Path.GetFileName(file)))

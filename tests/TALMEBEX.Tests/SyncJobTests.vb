@@ -8,6 +8,12 @@ Imports LANSALOR.SynchronizationClient.Startup
 <Collection("Sync")>
 Public Class SyncJobTests
 
+    Private ReadOnly _fixture As SyncFixture
+
+    Public Sub New(ByVal fixture As SyncFixture)
+        _fixture = fixture
+    End Sub
+
     Private Shared Function SyncRecord() As String
         Return File.ReadAllText(Path.Combine("TestServer", "SyncRecords", SyncParameters.LapTopSyncId.ToString() & ".txt"))
     End Function
@@ -33,6 +39,7 @@ Public Class SyncJobTests
     <Fact>
     Public Sub ActivationRevalidationAndTheWholeSyncCycle()
         ' First start: master is there, WIC is not.
+        _fixture.Start()
         SyncParameters.syncSettingsFile = Path.GetTempFileName()
         File.Delete(SyncParameters.syncSettingsFile)
         Assert.True(SyncParameters.CheckLocalMasterDatabase())
