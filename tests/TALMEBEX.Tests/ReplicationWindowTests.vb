@@ -13,19 +13,38 @@ Public Class ReplicationWindowTests
         _fixture = fixture
     End Sub
 
-    Private Shared Function ShowWindow() As WICReplication
-        Dim window As WICReplication = Nothing
-        Dim shown As New ManualResetEventSlim
-        Dim ui As New Thread(Sub()
-                                 window = New WICReplication()
-                                 AddHandler window.Shown, Sub() shown.Set()
-                                 Application.Run(window)
-                             End Sub)
-        ui.SetApartmentState(ApartmentState.STA)
-        ui.IsBackground = True
-        ui.Start()
-        Assert.True(shown.Wait(20000))
+    ''' <summary>
+    ''' The one UI thread that the windows of these tests run on: Mono's Windows Forms is not safe
+    ''' with a message loop on each of several threads.
+    ''' </summary>
+    Private Shared _uiThread As Control
+
+    Private Shared Function Show(Of T As Form)(ByVal make As Func(Of T)) As T
+        SyncLock GetType(ReplicationWindowTests)
+            If _uiThread Is Nothing Then
+                Dim ready As New ManualResetEventSlim
+                Dim ui As New Thread(Sub()
+                                         _uiThread = New Control()
+                                         _uiThread.CreateControl()
+                                         ready.Set()
+                                         Application.Run()
+                                     End Sub)
+                ui.SetApartmentState(ApartmentState.STA)
+                ui.IsBackground = True
+                ui.Start()
+                ready.Wait()
+            End If
+        End SyncLock
+        Dim window As T = Nothing
+        _uiThread.Invoke(New Action(Sub()
+                                        window = make()
+                                        window.Show()
+                                    End Sub))
         Return window
+    End Function
+
+    Private Shared Function ShowWindow() As WICReplication
+        Return Show(Function() New WICReplication())
     End Function
 
     Private Shared Function Click(ByVal window As Form, ByVal control As Object, ByVal answer As String) As List(Of String)
@@ -63,7 +82,7 @@ Public Class ReplicationWindowTests
     <Fact>
     Public Sub DisplayFFIDsBeforeAnyDownloadSaysToDownloadFirst()
         _fixture.Start()
-        Dim shown As List(Of String) = Dialogs.Answering(Sub() Call New FFIDList().Show())
+        Dim shown As List(Of String) = Dialogs.Answering(Sub() Show(Function() New FFIDList()))
         Assert.Contains(shown, Function(t) t.EndsWith("Display FFIDs Failed"))
         Assert.Contains("Failed to display the FFIDs", SyncRecord())
     End Sub

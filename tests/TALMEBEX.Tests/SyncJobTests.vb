@@ -53,6 +53,9 @@ Public Class SyncJobTests
         SyncParameters.ClinicId = 4
         Assert.Equal(CByte(4), SyncController.RevalidateLaptop("WIC-7421-DEMO"))
         SyncParameters.ClinicId = 3
+        SyncParameters.isNDTClinic = True
+        Assert.Equal(CByte(2), SyncController.RevalidateLaptop("WIC-7421-DEMO"))
+        SyncParameters.isNDTClinic = False
 
         ' Activation with a registered key: sa's password moves to the derived one.
         Dim form As New LaptopInitialization(False)

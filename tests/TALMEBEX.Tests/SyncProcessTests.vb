@@ -61,6 +61,23 @@ Public Class SyncProcessTests
             Assert.True(sync.WaitForExit(20000))
         End Using
         Assert.Contains("Successfully validated the Laptop", File.ReadAllText(log))
+
+        ' Later starts: another clinic, then a key the register no longer holds, each reopen the
+        ' activation window; its Cancel ends the program.
+        Dim otherClinic As String() = SyncFixture.Arguments.ToArray()
+        otherClinic(3) = "4"
+        Dim register As String = Path.Combine(folder, "TalmebexServer", "Register.txt")
+        For Each arguments As String() In {otherClinic, SyncFixture.Arguments}
+            Using sync As Process = StartSync(arguments, folder)
+                Assert.True(XWindows.WindowShown("Initialization"))
+                XWindows.Run("xdotool", "search --name ""^Cancel$"" mousemove --window %1 10 10 click 1")
+                Assert.True(sync.WaitForExit(20000))
+            End Using
+            File.WriteAllText(register, "")
+        Next
+        Dim record As String = String.Join("", Directory.GetFiles(Path.Combine(folder, "TalmebexServer", "SyncRecords")).Select(AddressOf File.ReadAllText))
+        Assert.Contains("Reinitializing Laptop for new Local Agency/clinic.", record)
+        Assert.Contains("Reinitializing Laptop for new activation key.", record)
     End Sub
 
 End Class
