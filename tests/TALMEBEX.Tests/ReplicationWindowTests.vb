@@ -83,7 +83,7 @@ Public Class ReplicationWindowTests
     Public Sub DisplayFFIDsBeforeAnyDownloadSaysToDownloadFirst()
         _fixture.Start()
         Dim shown As List(Of String) = Dialogs.Answering(Sub() Show(Function() New FFIDList()))
-        Assert.Contains(shown, Function(t) t.EndsWith("Display FFIDs Failed"))
+        Assert.Contains(shown, Function(t) t.Contains("Display FFIDs Failed"))
         Assert.Contains("Failed to display the FFIDs", SyncRecord())
     End Sub
 
@@ -201,11 +201,30 @@ Public Class ReplicationWindowTests
         Dim window As WICReplication = ShowWindow()
         SyncParameters.LogFilePath = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
         Dim shown As List(Of String) = Click(window, window.viewPrevLogMenuItem, "OK")
-        Assert.Equal({"MessageBoxForm: "}, shown)
+        Assert.Contains("No log file exists.", Assert.Single(shown))
 
         SyncLogger.SaveLogToFile()
         Assert.Contains(Click(window, window.viewPrevLogMenuItem, Nothing), Function(t) t.StartsWith("ViewLog"))
         Assert.Contains(Click(window, window.showLogButon, Nothing), Function(t) t.StartsWith("LogDetails"))
+    End Sub
+
+    <Fact>
+    Public Sub LogDetailsRefreshUntilPaused()
+        Dim window As WICReplication = ShowWindow()
+        Dim details As LogDetails = Show(Function() New LogDetails With {.MyParentForm = window})
+        SyncLogger.detailMessageBuffer = "first entry"
+        Assert.True(SpinWait.SpinUntil(Function() details.logDetailsTextBox.Text = "first entry", 5000))
+        details.Invoke(New Action(Sub() details.pauseCheckBox.Checked = True))
+        SyncLogger.detailMessageBuffer = "second entry"
+        Thread.Sleep(2500)
+        Assert.Equal("first entry", details.logDetailsTextBox.Text)
+    End Sub
+
+    <Fact>
+    Public Sub HelpMenuShowsAboutAndServerInfo()
+        Dim window As WICReplication = ShowWindow()
+        Assert.Contains("Synchronization - Developed by", Assert.Single(Click(window, window.aboutMenuItem, "OK")))
+        Assert.Contains("Database Name: " & SyncParameters.instanceName, Assert.Single(Click(window, window.serverInfoMenuItem, "OK")))
     End Sub
 
 End Class

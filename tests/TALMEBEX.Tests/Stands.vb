@@ -1,5 +1,6 @@
 Imports System.Diagnostics
 Imports System.Data
+Imports System.Reflection
 Imports LANSALOR.SynchronizationClient.Startup
 
 ''' <summary>
@@ -68,7 +69,7 @@ Public Module Dialogs
     ''' <summary>
     ''' Runs an action while answering every modal window it shows: a message box with the button
     ''' named answer (closed when it has none), any other dialog closed. Returns the windows' types
-    ''' and captions.
+    ''' and captions, with a message box's text.
     ''' </summary>
     Public Function Answering(ByVal action As Action, Optional ByVal answer As String = Nothing) As List(Of String)
         Dim texts As New List(Of String)
@@ -81,7 +82,9 @@ Public Module Dialogs
                         If form.Modal AndAlso form.Visible AndAlso form.IsHandleCreated AndAlso form.Tag Is Nothing Then
                             form.Tag = "answered"
                             SyncLock texts
-                                texts.Add(form.GetType().Name & ": " & form.Text)
+                                ' Mono's message box keeps its text in a field of its own.
+                                Dim field As FieldInfo = form.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                                texts.Add(form.GetType().Name & ": " & form.Text & If(field Is Nothing, "", " - " & CStr(field.GetValue(form))))
                             End SyncLock
                             Dim button As Button = form.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = answer)
                             Dim target As Form = form

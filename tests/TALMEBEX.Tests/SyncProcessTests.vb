@@ -46,7 +46,12 @@ Public Class SyncProcessTests
 
         Using sync As Process = StartSync(SyncFixture.Arguments, folder)
             Assert.True(XWindows.WindowShown("Initialization"))
-            XWindows.Run("xdotool", "search --name ""^Initialization$"" windowfocus --sync type WIC-7421-DEMO")
+            ' Next without a key: the message that an Activation Code is needed.
+            XWindows.Run("xdotool", "search --name ""^Initialization$"" windowfocus --sync key Return")
+            Assert.True(XWindows.WindowShown("OK"))
+            XWindows.Run("xdotool", "search --name ""^OK$"" mousemove --window %1 10 10 click 1")
+            ' The key goes into the code box.
+            XWindows.Run("xdotool", "search --name ""^Initialization$"" mousemove --window %1 200 266 click 1 type WIC-7421-DEMO")
             XWindows.Run("xdotool", "key Return")
             Assert.True(XWindows.WindowShown("Synchronization"))
             Assert.True(File.Exists(settings))
