@@ -76,15 +76,22 @@ Public Class ReplicationWindowTests
         download.CreateDatabase()
         download.LoadDatabaseObjects()
         download.InsertData()
+        download.reseedFFIDs(False)
         SyncParameters.FirstTimeSync = False
     End Sub
 
     <Fact>
-    Public Sub DisplayFFIDsBeforeAnyDownloadSaysToDownloadFirst()
+    Public Sub DisplayFFIDsListsTheRowsOnceDownloaded()
         _fixture.Start()
         Dim shown As List(Of String) = Dialogs.Answering(Sub() Show(Function() New FFIDList()))
         Assert.Contains(shown, Function(t) t.Contains("Display FFIDs Failed"))
         Assert.Contains("Failed to display the FFIDs", SyncRecord())
+
+        ActivateAndDownload()
+        Dim window As WICReplication = ShowWindow()
+        Assert.Empty(Click(window, window.DisplayFFIDMenuItem, Nothing))
+        Dim list As FFIDList = Application.OpenForms.OfType(Of FFIDList)().Last()
+        Assert.Equal(4, CType(list.DataGrid1.DataSource, DataView).Count)
     End Sub
 
     <Fact>
@@ -180,6 +187,8 @@ Public Class ReplicationWindowTests
         Assert.True(SyncParameters.NoMaxConnection)
         Assert.Contains("Starting No Wait And No Multiple Connections (Bypass Sync Scheduler) Synchronization", SyncRecord())
         Assert.Contains("Download - copied 7 row(s) for FoodPackage", SyncRecord())
+        Assert.Contains("Download - Download complete", SyncRecord())
+        Assert.NotNull(window.downloadPictureBox.Image)
     End Sub
 
     <Fact>
@@ -202,6 +211,10 @@ Public Class ReplicationWindowTests
         SyncParameters.LogFilePath = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
         Dim shown As List(Of String) = Click(window, window.viewPrevLogMenuItem, "OK")
         Assert.Contains("No log file exists.", Assert.Single(shown))
+
+        Directory.CreateDirectory(SyncParameters.LogFilePath)
+        File.WriteAllText(SyncParameters.LogFilePath & SyncParameters.LogFileName, "")
+        Assert.Contains("The log file is empty", Assert.Single(Click(window, window.viewPrevLogMenuItem, "OK")))
 
         SyncLogger.SaveLogToFile()
         Assert.Contains(Click(window, window.viewPrevLogMenuItem, Nothing), Function(t) t.StartsWith("ViewLog"))

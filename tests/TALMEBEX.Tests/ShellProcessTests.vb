@@ -12,10 +12,22 @@ Public Module XWindows
         Return output
     End Function
 
+    Public Function Exists(ByVal title As String) As Boolean
+        Return Run("xdotool", "search --name ""^" & title & "$""").Trim().Length > 0
+    End Function
+
     Public Function WindowShown(ByVal title As String) As Boolean
-        For i As Integer = 1 To 150
-            If Run("xdotool", "search --name ""^" & title & "$""").Trim().Length > 0 Then Return True
-            Thread.Sleep(200)
+        Return SpinWait.SpinUntil(Function() Exists(title), 30000)
+    End Function
+
+    ''' <summary>
+    ''' Clicks the window with this title until done: a click before the window takes input is lost.
+    ''' </summary>
+    Public Function ClickUntil(ByVal title As String, ByVal done As Func(Of Boolean)) As Boolean
+        For i As Integer = 1 To 20
+            Run("xdotool", "search --name ""^" & title & "$"" mousemove --window %1 10 10 click 1")
+            Thread.Sleep(1000)
+            If done() Then Return True
         Next
         Return False
     End Function
@@ -45,9 +57,8 @@ Public Class ShellProcessTests
         File.Delete(log)
         Using shell As Process = StartShell("ShellCrashDriver.exe", AppDomain.CurrentDomain.BaseDirectory)
             Assert.True(WindowShown("Session Termination Event"))
-            Run("xdotool", "search --name ""^Session Termination Event$"" windowfocus --sync key Return")
+            Assert.True(ClickUntil("OK", Function() shell.HasExited))
             Dim output As String = shell.StandardOutput.ReadToEnd()
-            Assert.True(shell.WaitForExit(20000))
             Assert.Equal({"SignOff", "ReleaseEDIS"}, output.Split({vbLf, vbCr}, StringSplitOptions.RemoveEmptyEntries))
         End Using
         Assert.Matches("^Group 1 .*\n.*InvalidOperationException: Driver fault on the UI thread", File.ReadAllText(log))
@@ -59,8 +70,7 @@ Public Class ShellProcessTests
         Dim shellWindowsBefore As String = Run("xdotool", "search --name ""^TALMEBEX WIC Application$""")
         Using shell As Process = StartShell("TALMEBEXInfrastructureShell.exe", folder)
             Assert.True(WindowShown("Authentication Failed"))
-            Run("xdotool", "search --name ""^Authentication Failed$"" windowfocus --sync key Return")
-            Assert.True(shell.WaitForExit(20000))
+            Assert.True(ClickUntil("OK", Function() shell.HasExited))
             Assert.Equal(0, shell.ExitCode)
         End Using
         Assert.Equal(shellWindowsBefore, Run("xdotool", "search --name ""^TALMEBEX WIC Application$"""))

@@ -23,11 +23,7 @@ Public Class SyncProcessTests
     Public Sub TooFewArgumentsEndTheProgramAfterItsMessage()
         Using sync As Process = StartSync(SyncFixture.Arguments.Take(2), AppDomain.CurrentDomain.BaseDirectory)
             ' The error message, then the one of the log, whose folder is not set yet.
-            For i As Integer = 1 To 10
-                If sync.WaitForExit(2000) Then Exit For
-                XWindows.Run("xdotool", "search --name ""^OK$"" mousemove --window %1 10 10 click 1")
-            Next
-            Assert.True(sync.HasExited)
+            Assert.True(XWindows.ClickUntil("OK", Function() sync.HasExited))
             Assert.Equal(0, sync.ExitCode)
         End Using
         Assert.Equal("", XWindows.Run("xdotool", "search --name ""^Synchronization$""").Trim())
@@ -47,9 +43,8 @@ Public Class SyncProcessTests
         Using sync As Process = StartSync(SyncFixture.Arguments, folder)
             Assert.True(XWindows.WindowShown("Initialization"))
             ' Next without a key: the message that an Activation Code is needed.
-            XWindows.Run("xdotool", "search --name ""^Initialization$"" windowfocus --sync key Return")
-            Assert.True(XWindows.WindowShown("OK"))
-            XWindows.Run("xdotool", "search --name ""^OK$"" mousemove --window %1 10 10 click 1")
+            Assert.True(XWindows.ClickUntil("&Next  >", Function() XWindows.Exists("OK")))
+            Assert.True(XWindows.ClickUntil("OK", Function() Not XWindows.Exists("OK")))
             ' The key goes into the code box.
             XWindows.Run("xdotool", "search --name ""^Initialization$"" mousemove --window %1 200 266 click 1 type WIC-7421-DEMO")
             XWindows.Run("xdotool", "key Return")
@@ -75,8 +70,7 @@ Public Class SyncProcessTests
         For Each arguments As String() In {otherClinic, SyncFixture.Arguments}
             Using sync As Process = StartSync(arguments, folder)
                 Assert.True(XWindows.WindowShown("Initialization"))
-                XWindows.Run("xdotool", "search --name ""^Cancel$"" mousemove --window %1 10 10 click 1")
-                Assert.True(sync.WaitForExit(20000))
+                Assert.True(XWindows.ClickUntil("Cancel", Function() sync.HasExited))
             End Using
             File.WriteAllText(register, "")
         Next
