@@ -17,7 +17,11 @@ Public Module XWindows
     End Function
 
     Public Function WindowShown(ByVal title As String) As Boolean
-        Return SpinWait.SpinUntil(Function() Exists(title), 30000)
+        For i As Integer = 1 To 150
+            If Exists(title) Then Return True
+            Thread.Sleep(200)
+        Next
+        Return False
     End Function
 
     ''' <summary>

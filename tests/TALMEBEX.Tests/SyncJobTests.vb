@@ -1,6 +1,4 @@
 Imports System.Data.SqlClient
-Imports System.IO.Compression
-Imports System.Runtime.Serialization.Formatters.Binary
 Imports LANSALOR.SynchronizationClient.Startup
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -98,7 +96,7 @@ Public Class SyncJobTests
                 Dim insert As New SqlCommand("INSERT INTO LaptopDiffgram (ID, DataSetNm, DatasetVersion, Diffgram, InsertDt) VALUES (@id, @name, '1', @diffgram, @at)", c)
                 insert.Parameters.AddWithValue("@id", Guid.NewGuid())
                 insert.Parameters.AddWithValue("@name", delta(0))
-                insert.Parameters.AddWithValue("@diffgram", Compress(delta(1)))
+                insert.Parameters.AddWithValue("@diffgram", TALMEBEX.ServicesStandIn.ServerFolder.Compress(delta(1)))
                 insert.Parameters.AddWithValue("@at", DateTime.Now)
                 insert.ExecuteNonQuery()
             Next
@@ -113,14 +111,5 @@ Public Class SyncJobTests
         Assert.Single(Directory.GetFiles(Path.Combine("TestServer", "Received", "XeroxEBTHost", "UpdateEBA")))
         Assert.Equal(3, Directory.GetFiles(Path.Combine("TestServer", "Received", "SystemAdminService", "DiffgramArchive")).Length)
     End Sub
-
-    Private Shared Function Compress(ByVal value As Object) As Byte()
-        Using output As New MemoryStream
-            Using zip As New GZipStream(output, CompressionMode.Compress)
-                Call New BinaryFormatter().Serialize(zip, value)
-            End Using
-            Return output.ToArray()
-        End Using
-    End Function
 
 End Class
