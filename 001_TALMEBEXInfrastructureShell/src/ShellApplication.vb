@@ -72,7 +72,7 @@ Class ShellApplication
             If bIsNewApp OrElse (Not ConfigurationManager.AppSettings("MultipleInstance") Is Nothing AndAlso ConfigurationManager.AppSettings("MultipleInstance") = "1") Then
                 Dim application As New ShellApplication()
                 application.Run()
-                oProcessIdentifier.ReleaseMutex()
+                If bIsNewApp Then oProcessIdentifier.ReleaseMutex()
             Else
                 MessageBox.Show("There is already an instance of the application running on this computer.", sMutexName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
@@ -141,7 +141,7 @@ Class ShellApplication
         ' so startup continues without SSO.
         If SSOConfig IsNot Nothing Then
             _ssoLogin = New SSOLogin(SSOConfig)
-            Application.Run(_ssoLogin)
+            _ssoLogin.ShowDialog()
         End If
     End Sub
 

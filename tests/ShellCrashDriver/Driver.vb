@@ -5,7 +5,8 @@ Imports TALMEBEX.Infrastructure.Shell
 
 ''' <summary>
 ''' Test helper: starts the shell through ShellApplication.Main, then throws on the shell's UI
-''' thread and prints each topic the shell publishes before it ends.
+''' thread and prints each topic the shell publishes before it ends. With the argument sso it
+''' publishes Login With SSO instead, once SSOConfig.json is in its working folder.
 ''' </summary>
 Public Class Driver
     Inherits SmartClientApplication(Of WorkItem, ShellForm, SplashForm)
@@ -20,10 +21,26 @@ Public Class Driver
         Public Sub OnReleaseEDIS(ByVal sender As Object, ByVal e As EventArgs)
             Console.WriteLine("ReleaseEDIS")
         End Sub
+
+        <EventPublication("Login With SSO")>
+        Public Event LoginWithSSO As EventHandler
+
+        Public Sub PublishLoginWithSSO()
+            RaiseEvent LoginWithSSO(Me, EventArgs.Empty)
+        End Sub
     End Class
 
     <STAThread()>
     Public Shared Sub Main()
+        If Environment.GetCommandLineArgs().Contains("second") Then
+            Dim firstCopy As New Thread(Sub()
+                                            Dim running As New Mutex(True, "TALMEBEX")
+                                            Thread.Sleep(Timeout.Infinite)
+                                        End Sub)
+            firstCopy.IsBackground = True
+            firstCopy.Start()
+            Thread.Sleep(500)
+        End If
         Dim fault As New Thread(
             Sub()
                 Dim shell As ShellForm = Nothing
@@ -31,7 +48,19 @@ Public Class Driver
                     Thread.Sleep(100)
                     shell = Application.OpenForms.OfType(Of ShellForm)().FirstOrDefault()
                 End While
-                shell.Invoke(New Action(Sub() _myRootWorkitem.Items.Add(New Listener)))
+                Dim listener As New Listener
+                shell.Invoke(New Action(Sub() _myRootWorkitem.Items.Add(listener)))
+                If Environment.GetCommandLineArgs().Contains("sso") Then
+                    While Not IO.File.Exists("SSOConfig.json")
+                        Thread.Sleep(100)
+                    End While
+                    shell.BeginInvoke(New Action(AddressOf listener.PublishLoginWithSSO))
+                    Return
+                End If
+                If Environment.GetCommandLineArgs().Contains("second") Then
+                    shell.Invoke(New Action(AddressOf shell.Close))
+                    Return
+                End If
                 shell.Invoke(New Action(
                     Sub()
                         Dim timer As New Windows.Forms.Timer With {.Interval = 100}

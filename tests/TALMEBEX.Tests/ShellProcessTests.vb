@@ -43,8 +43,8 @@ End Module
 ''' </summary>
 Public Class ShellProcessTests
 
-    Private Shared Function StartShell(ByVal program As String, ByVal workingFolder As String) As Process
-        Return Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, program) & """") With {
+    Private Shared Function StartShell(ByVal program As String, ByVal workingFolder As String, Optional ByVal arguments As String = "") As Process
+        Return Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, program) & """ " & arguments) With {
                              .UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = workingFolder})
     End Function
 
@@ -78,6 +78,30 @@ Public Class ShellProcessTests
             Assert.Equal(0, shell.ExitCode)
         End Using
         Assert.Equal(shellWindowsBefore, Run("xdotool", "search --name ""^TALMEBEX WIC Application$"""))
+    End Sub
+
+    <Fact>
+    Public Sub LoginWithSsoTopicShowsTheSignInAgainOverTheRunningShell()
+        Dim folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+        Using shell As Process = StartShell("ShellCrashDriver.exe", folder, "sso")
+            Assert.True(WindowShown("TALMEBEX WIC Application"))
+            File.WriteAllText(Path.Combine(folder, "SSOConfig.json"), "{""ServiceURL"":""http://127.0.0.1:9/"",""ClientId"":""wic"",""SecretKey"":""s"",""RedirectURL"":""http://127.0.0.1:9/callback""}")
+            Assert.True(WindowShown("Authentication Failed"))
+            Assert.True(ClickUntil("OK", Function() shell.HasExited))
+            Assert.Equal(0, shell.ExitCode)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SecondCopyAllowedByMultipleInstanceClosesWithoutAFault()
+        Using shell As Process = StartShell("ShellCrashDriver.exe", AppDomain.CurrentDomain.BaseDirectory, "second")
+            Try
+                Assert.True(shell.WaitForExit(60000))
+                Assert.Equal(0, shell.ExitCode)
+            Finally
+                If Not shell.HasExited Then shell.Kill()
+            End Try
+        End Using
     End Sub
 
     <Fact>
