@@ -152,6 +152,8 @@ Public Class Download
             sqlcmd.Connection = wicLocalDbConnection
             wicLocalDbConnection.Open()
             Dim dataReader As SqlDataReader = sqlcmd.ExecuteReader()
+            dataReader.Close()
+            wicLocalDbConnection.Close()
 
             SyncLogger.LogSyncInfoRecord("Download - Cleared the SQL logs")
         Catch ex As Exception
@@ -206,6 +208,7 @@ Public Class Download
 
         Catch ex As SqlException
             SyncLogger.LogSyncErrorRecord("Download - Failed to back up the Deltas" + ex.Message)
+            Throw
         Catch ex As Exception
             SyncLogger.LogSyncErrorRecord("Download - Failed to back up the Deltas")
             SyncLogger.LogSyncErrorRecord("Download - Failed to back up the Deltas " + ex.StackTrace)
@@ -369,7 +372,6 @@ Public Class Download
                     If File IsNot Nothing Then
                         File.Close()
                     End If
-                    IO.File.Delete(FFIDsBackupFilePath)
                 End Try
 
                 Try
@@ -392,6 +394,7 @@ Public Class Download
                             SyncLogger.LogSyncInfoRecord("Download - FFIDs are restored back")
                         End If
                     End If
+                    IO.File.Delete(FFIDsBackupFilePath)
 
                 Catch ex As Exception
                     SyncLogger.LogSyncErrorRecord("Download - Failed to restore the FFIDs " + ex.Message)
@@ -646,7 +649,7 @@ Public Class Download
             If dsLaLevel IsNot Nothing AndAlso dsLaLevel.Tables(0).Rows.Count > 0 Then
                 _wicReplication.UpdateProgressUI(-1)
                 itemCount = CInt(90 / dsLaLevel.Tables(0).Rows.Count)
-                hasWarning = GetTableData(1, syncGroupId, dsLaLevel, tablesFailed, tablesSaved, filePersister, syncProxy)
+                hasWarning = GetTableData(1, syncGroupId, dsLaLevel, tablesFailed, tablesSaved, filePersister, syncProxy) Or hasWarning
                 If tablesFailed.Count > 0 Then
                     SyncParameters.FinalReport.AppendLine(vbTab + "Error occurred while downloading Agency specific tables. The following tables were not downloaded")
                     For Each tb In tablesFailed
@@ -677,7 +680,7 @@ Public Class Download
             End Using
 
             If dsState IsNot Nothing AndAlso dsState.Tables(0).Rows.Count > 0 Then
-                hasWarning = GetTableData(2, syncGroupId, dsState, tablesFailed, tablesSaved, filePersister, syncProxy)
+                hasWarning = GetTableData(2, syncGroupId, dsState, tablesFailed, tablesSaved, filePersister, syncProxy) Or hasWarning
 
                 If tablesFailed.Count > 0 Then
                     SyncParameters.FinalReport.AppendLine(vbTab + "Error occurred while downloading State specific tables. The following tables were not downloaded")
@@ -983,9 +986,9 @@ Public Class Download
                         chunkAtDB = dr.Item("ChunkAtDB")
                     End If
                     If chunkAtDB AndAlso requestedRows > 0 Then
-                        GetDataInMultipleFetch(dataLevel, groupId, tableName, outputSPName, requestedRows, tablesFailed, tablesSaved, filePersister, syncProxy)
+                        result = GetDataInMultipleFetch(dataLevel, groupId, tableName, outputSPName, requestedRows, tablesFailed, tablesSaved, filePersister, syncProxy) Or result
                     Else
-                        FindAndGetData(dataLevel, groupId, tableName, outputSPName, requestedRows, tablesFailed, tablesSaved, filePersister, syncProxy)
+                        result = FindAndGetData(dataLevel, groupId, tableName, outputSPName, requestedRows, tablesFailed, tablesSaved, filePersister, syncProxy) Or result
                     End If
                 Next
             Catch ex As Exception
@@ -1039,7 +1042,7 @@ Public Class Download
         Dim processFurther As Boolean = True
         Try
             While processFurther
-                If tablesSaved.Count = 0 AndAlso filePersister.CheckIfEndFileExists(SyncParameters.TempFilePath + "EndFile.dat") Then
+                If filePersister.CheckIfEndFileExists(SyncParameters.TempFilePath + "EndFile.dat") AndAlso Not tablesSaved.Values.Any(Function(saved) saved.Contains("End")) Then
                     processFurther = False
                 Else
                     If tablesSaved.Count <> 0 Then

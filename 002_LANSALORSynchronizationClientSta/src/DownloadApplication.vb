@@ -274,6 +274,7 @@ Public Class DownloadApplication
             bProcess.Start()
             ' Wait for mage to complete
             bProcess.WaitForExit()
+            If bProcess.ExitCode <> 0 Then Throw New Exception("mage.exe failed with exit code " & bProcess.ExitCode)
             bProcess.Close()
 
             'Sign Application Manifest
@@ -286,6 +287,7 @@ Public Class DownloadApplication
             bProcess1.Start()
             ' Wait for mage to complete
             bProcess1.WaitForExit()
+            If bProcess1.ExitCode <> 0 Then Throw New Exception("mage.exe failed with exit code " & bProcess1.ExitCode)
             bProcess1.Close()
 
             'Create Deployment Manifest
@@ -298,6 +300,7 @@ Public Class DownloadApplication
             bProcess2.Start()
             ' Wait for mage to complete
             bProcess2.WaitForExit()
+            If bProcess2.ExitCode <> 0 Then Throw New Exception("mage.exe failed with exit code " & bProcess2.ExitCode)
             bProcess2.Close()
 
             'Sign Deployment Manifest
@@ -310,11 +313,13 @@ Public Class DownloadApplication
             bProcess3.Start()
             ' Wait for mage to complete
             bProcess3.WaitForExit()
+            If bProcess3.ExitCode <> 0 Then Throw New Exception("mage.exe failed with exit code " & bProcess3.ExitCode)
             bProcess3.Close()
 
             SyncLogger.LogSyncInfoRecord("Download - Signing Manifest and Application Files Complete")
         Catch ex As Exception
             SyncLogger.LogSyncErrorRecord("Download - Failed to Sign Manifest and Application Files")
+            Throw
         End Try
 
     End Sub

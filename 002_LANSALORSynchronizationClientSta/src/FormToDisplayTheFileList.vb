@@ -197,13 +197,15 @@ Public Class FormToDisplayTheFileList
     End Function
 
     ''' <summary>
-    ''' If the archive has no entries, Rows(0) does not exist and this throws.
+    ''' The current cell's row number counts rows as the grid shows them, sorted or not, so it is
+    ''' read from the table's DefaultView. If the archive has no entries, row 0 does not exist and
+    ''' this throws.
     ''' </summary>
     Private Sub getUsersSelection()
 
         Dim g As DataGridCell = dg.CurrentCell
-        Dim s As String = CType(dtFileList.Rows(g.RowNumber)("Type"), String)
-        Dim n As String = CType(dtFileList.Rows(g.RowNumber)("Name of File or Folder"), String)
+        Dim s As String = CType(dtFileList.DefaultView(g.RowNumber)("Type"), String)
+        Dim n As String = CType(dtFileList.DefaultView(g.RowNumber)("Name of File or Folder"), String)
         'if it is a folder then trim the first backslash counting from the left
         n = n.TrimStart("\"c)
         ' TrimStart removes every leading backslash, so "\docs\a.txt" is returned as

@@ -68,9 +68,7 @@ Public Class LaptopInitialization
 
     Private Sub nextButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles nextButton.Click
 
-        ' A key made only of spaces passes this check and is then sent as an empty string after
-        ' Trim.
-        If Me.initializationKeyTextBox.Text = "" Then
+        If Me.initializationKeyTextBox.Text.Trim() = "" Then
             MessageBox.Show("You must provide an Activation Code before proceeding.")
             Exit Sub
         End If

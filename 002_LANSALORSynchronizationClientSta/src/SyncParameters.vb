@@ -202,7 +202,7 @@ Public Class SyncParameters
                                                 "This is probably due to user logged into machine being non-admin could not reset the password" + vbNewLine + _
                                                 "Please have a admin user to reset the SA password to default and try again.", "Initiating Synchronization...")
                             Case Else
-                                MessageBox.Show("SA password is incorrect. Trying to reset the password to default failed wiht code - " + ex.Number.ToString() + vbNewLine + _
+                                MessageBox.Show("SA password is incorrect. Trying to reset the password to default failed wiht code - " + ex2.Number.ToString() + vbNewLine + _
                                                 "Please have a admin user to reset the SA password to default and try again.", "Initiating Synchronization...")
                         End Select
 
@@ -287,12 +287,12 @@ Public Class SyncParameters
                                 ' credentials and use the SA string from config.
                                 DefaultPasswordReset = masterDatabaseExists
                             Case Else
-                                MessageBox.Show("Checking for Master DB failed with code - " + ex.Number.ToString(), "Initiating Synchronization...")
+                                MessageBox.Show("Checking for Master DB failed with code - " + ex2.Number.ToString(), "Initiating Synchronization...")
                         End Select
 
                     Catch genEx2 As Exception
                         SyncLogger.LogSyncErrorRecord("Failed to check local database exists or not")
-                        Throw ex
+                        Throw
                     End Try
                 Case 18470
                     MessageBox.Show("SQL Login is disabled, please enable the login or reinstall the SQL Server express", "Initiating Synchronization...")

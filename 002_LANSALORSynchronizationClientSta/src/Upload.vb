@@ -1030,7 +1030,7 @@ Public Class Upload
             End If
 
         Catch ex As Exception
-            SyncLogger.LogSyncErrorRecord("Upload - Failed to get the number of Deltas to Upload")
+            SyncLogger.LogSyncErrorRecord("Upload - Failed to get the number of Deltas to Upload " & ex.Message)
         Finally
             If _con IsNot Nothing Then
                 If _con.State = ConnectionState.Open Then

@@ -581,6 +581,7 @@ Public Class WICReplication
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
 
         If _cancel Then
+            Timer1.Stop()
             UpdateDisplayPicUI("uploadWaitPictureBox", "fail") 'Replace wait by "X" mark
             UpdateLabelUI("Synchronization canceled!") 'Give user synchronization state information 
             SyncLogger.LogSyncInfoRecord("Synchronization cancelled by user")
@@ -608,7 +609,8 @@ Public Class WICReplication
 
     ''' <summary>
     ''' Ticks every 1000 ms. The download starts only when the current time is strictly after
-    ''' DownloadStartTime and strictly before DownloadEndTime.
+    ''' DownloadStartTime and strictly before DownloadEndTime. Once the window has passed, the run
+    ''' ends without a download.
     ''' </summary>
     Private Sub Timer2_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer2.Tick
 
@@ -633,6 +635,17 @@ Public Class WICReplication
                 Me.cancelProcessButton.Enabled = False
 
                 Download()
+            ElseIf System.DateTime.Compare(DateTime.Now, SyncParameters.DownloadEndTime) > 0 Then
+                Timer2.Stop()
+                UpdateDisplayPicUI("downloadPictureBox", "fail")
+                SyncLogger.LogSyncInfoRecord("Passed Download Window, bypassing Download")
+                UpdateLabelUI("Passed Download Window, bypassing Download")
+                Me.cancelProcessButton.Enabled = False
+                DisableUI(False)
+                If SyncParameters.FinalReport.ToString.Length > 0 Then
+                    MessageBox.Show(SyncParameters.FinalReport.ToString, "Synchronization Final Report Summary", MessageBoxButtons.OK)
+                End If
+                DeactivateSession()
             End If
         End If
     End Sub
@@ -741,7 +754,7 @@ Public Class WICReplication
 
         Catch ex As Exception
             MessageBox.Show("A problem was encountered when attempting to open the log file.")
-            Throw ex
+            SyncLogger.LogSyncErrorRecord("Failed to open the log file " & ex.Message)
         Finally
             If streamReader IsNot Nothing Then
                 streamReader.Close()

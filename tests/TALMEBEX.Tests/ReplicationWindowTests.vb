@@ -102,6 +102,9 @@ Public Class ReplicationWindowTests
         SyncParameters.AppVersionCode = "0.9.0.0"
         Assert.True(New Download(Nothing).CheckForNewAppVersion())
         Assert.True(New DownloadApplication().CheckForNewAppVersion())
+
+        ' A signing tool that cannot start stops the deployment.
+        Assert.ThrowsAny(Of Exception)(Sub() Call New DownloadApplication().signManifest())
     End Sub
 
     <Fact>
@@ -121,6 +124,16 @@ Public Class ReplicationWindowTests
         Assert.Equal("Synchronization cancelled!", window.statusLabel.Text)
         Assert.Contains("Synchronization cancelled by user", SyncRecord())
         Assert.Contains("9d5ed678-fe57-4cca-b4d3-6f1a8a2e3c21;I", File.ReadAllText(Path.Combine("TestServer", "Sessions.txt")))
+
+        ' A window that has already ended today ends the run without a download.
+        File.WriteAllText(Path.Combine("TestServer", "Schedule.txt"), "00:00:00;00:00:01")
+        File.WriteAllText(Path.Combine("TestServer", "Sessions.txt"), "9d5ed678-fe57-4cca-b4d3-6f1a8a2e3c21;A")
+        Assert.Equal(CByte(0), SyncController.RevalidateLaptop("WIC-7421-DEMO"))
+        Click(window, window.synchronizeButton, Nothing)
+        Dialogs.Answering(Sub() SpinWait.SpinUntil(AddressOf SessionEnded, 10000), "OK")
+        Assert.True(SessionEnded())
+        Assert.Equal("Passed Download Window, bypassing Download", window.statusLabel.Text)
+        Assert.True(window.synchronizeButton.Enabled)
     End Sub
 
     <Fact>
@@ -218,6 +231,9 @@ Public Class ReplicationWindowTests
 
         SyncLogger.SaveLogToFile()
         Assert.Contains(Click(window, window.viewPrevLogMenuItem, Nothing), Function(t) t.StartsWith("ViewLog"))
+        Using locked As New FileStream(SyncParameters.LogFilePath & SyncParameters.LogFileName, FileMode.Open, FileAccess.Read, FileShare.None)
+            Assert.Contains("A problem was encountered when attempting to open the log file.", Assert.Single(Click(window, window.viewPrevLogMenuItem, "OK")))
+        End Using
         Assert.Contains(Click(window, window.showLogButon, Nothing), Function(t) t.StartsWith("LogDetails"))
     End Sub
 
@@ -231,6 +247,26 @@ Public Class ReplicationWindowTests
         SyncLogger.detailMessageBuffer = "second entry"
         Thread.Sleep(2500)
         Assert.Equal("first entry", details.logDetailsTextBox.Text)
+    End Sub
+
+    <Fact>
+    Public Sub FileListReturnsTheRowPickedInTheSortedGrid()
+        Dim files As New LANSALOR.Shared.ZipClass.CollectionOfFiles
+        For Each name As String In {"a\", "a\b.txt", "c.txt", "d\e\f.txt"}
+            files.Add(New LANSALOR.Shared.ZipClass.objectFileOrFolder With {.PathWithoutParentDirec = name,
+                      .Type = If(name.EndsWith("\"), LANSALOR.Shared.ZipClass.EnumObjTypes.Folder, LANSALOR.Shared.ZipClass.EnumObjTypes.File)})
+        Next
+        Dim dialog As FormToDisplayTheFileList = Show(Function() New FormToDisplayTheFileList(files))
+        ' As a click on the name column's header does, then the last row shown and Enter.
+        dialog.Invoke(New Action(Sub()
+                                     Dim grid As DataGrid = dialog.Controls.OfType(Of DataGrid)().Single()
+                                     dialog.dtFileList.DefaultView.Sort = "[Name of File or Folder]"
+                                     grid.CurrentCell = New DataGridCell(3, 0)
+                                     grid.Focus()
+                                 End Sub))
+        XWindows.Run("xdotool", "windowfocus " & CLng(dialog.Invoke(New Func(Of Long)(Function() dialog.Handle.ToInt64()))) & " key Return")
+        SpinWait.SpinUntil(Function() dialog.SelectedFile IsNot Nothing, 5000)
+        Assert.Equal("File c.txt", dialog.SelectedFile)
     End Sub
 
     <Fact>
