@@ -703,6 +703,7 @@ Public Class Download
             If Not uploadSavedDataTask.IsFaulted Then
                 If uploadSavedDataTask.IsCompleted Then
                     If uploadTablesFailed.Count > 0 Then
+                        hasWarning = True
                         SyncParameters.FinalReport.AppendLine(vbTab + "Error occurred while copying data onto clinic server. The following tables were not loaded")
                         For Each tb In uploadTablesFailed
                             SyncParameters.FinalReport.AppendLine(vbTab & vbTab + tb)

@@ -130,6 +130,14 @@ Public Class SyncJobTests
             Directory.Delete(SyncParameters.TempFilePath & "FoodPackage2.dat")
         End Try
 
+        ' A table that the local server refuses to load ends the download with a warning too.
+        File.AppendAllText(Path.Combine("TestServer", "Data", "StateFoodItem.txt"), "1003;Whole wheat bread;2.79" & vbLf)
+        download.CreateDatabase()
+        download.LoadDatabaseObjects()
+        SyncParameters.FinalReport.Clear()
+        Assert.True(download.InsertData())
+        Assert.Contains("The following tables were not loaded" & Environment.NewLine & vbTab & vbTab & "StateFoodItem", SyncParameters.FinalReport.ToString())
+
         ' A database that an earlier sync left with its deltas but without its procedures: the
         ' download stops before it drops them.
         download.CreateDatabase()
