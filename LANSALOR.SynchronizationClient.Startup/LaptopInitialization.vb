@@ -2,6 +2,7 @@ Imports System.Reflection
 Imports System.IO
 Imports System.Security.AccessControl
 Imports System.Security.Principal
+Imports TALMEBEX.SyncProxyService.Services
 
 ''' <summary>
 ''' Activation window. Next passes the trimmed key to SyncController.ValidateLaptop, and Cancel ends
@@ -73,10 +74,10 @@ Public Class LaptopInitialization
             Exit Sub
         End If
 
-        ' Zero means success. Any other value keeps the form open.
+        ' Any status other than LaptopValid keeps the form open.
         Dim validationResult As Byte = SyncController.ValidateLaptop(Me.initializationKeyTextBox.Text.Trim(), Me, Me._reinitialize)
 
-        If Not validationResult = 0 Then
+        If Not validationResult = LaptopDataStatusCode.LaptopValid Then
             DisplayInstructionLabel(Me._messageId)
             Exit Sub
         End If
