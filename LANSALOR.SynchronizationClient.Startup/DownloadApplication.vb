@@ -242,7 +242,6 @@ Public Class DownloadApplication
         deploymentprovider = xmlDoc.SelectSingleNode("//xy:deploymentProvider", xmlNamespaceMang)
 
         If Not deploymentprovider Is Nothing Then
-            Dim CodeBaseString As String = deploymentprovider.GetAttribute("codebase")
             deploymentprovider.SetAttribute("codebase", _applicationDestinationDirectory & _appName & ".application")
         End If
 
@@ -266,8 +265,8 @@ Public Class DownloadApplication
             Dim arguments As String = " -New Application -ToFile " & QuoteArgument(versionSpecificApplicationManifest) & " -Name " & QuoteArgument(appName) & " -Version " & QuoteArgument(appVersion) & " -fd " & QuoteArgument(appManifestPath)
 
             Dim bProcess As New Process
-            Dim mageExeFileName As String = deployPath & "\mage.exe"
-            bProcess.StartInfo = New System.Diagnostics.ProcessStartInfo(deployPath & "\mage.exe")
+            Dim mageExeFileName As String = deployPath & "\" & _mageExeFileName
+            bProcess.StartInfo = New System.Diagnostics.ProcessStartInfo(mageExeFileName)
             'Build Arguments
             bProcess.StartInfo.Arguments = arguments
 
@@ -280,7 +279,7 @@ Public Class DownloadApplication
             'Sign Application Manifest
             arguments = " -Sign " & QuoteArgument(versionSpecificApplicationManifest) & " -CertFile " & QuoteArgument(ClickOncePfxPath)
             Dim bProcess1 As New Process
-            bProcess1.StartInfo = New System.Diagnostics.ProcessStartInfo(deployPath & "\mage.exe")
+            bProcess1.StartInfo = New System.Diagnostics.ProcessStartInfo(mageExeFileName)
             'Build Arguments
             bProcess1.StartInfo.Arguments = arguments
 
@@ -294,7 +293,7 @@ Public Class DownloadApplication
             'CMD: -New Deployment -ToFile Application.application -Name "APPNAME" -Version 1.0.0.0 -AppManifest App.exe.manifest -providerUrl <path to deployment manifest> 
             arguments = " -New Deployment -ToFile " & QuoteArgument(deployApplicationManifest) & " -Name " & QuoteArgument(appName) & " -Version " & QuoteArgument(appVersion) & " -AppManifest " & QuoteArgument(versionSpecificApplicationManifest) & " -providerUrl " & QuoteArgument(deployApplicationCodeBase) & " -I True "
             Dim bProcess2 As New Process
-            bProcess2.StartInfo = New System.Diagnostics.ProcessStartInfo(deployPath & "\mage.exe")
+            bProcess2.StartInfo = New System.Diagnostics.ProcessStartInfo(mageExeFileName)
             'Build Arguments
             bProcess2.StartInfo.Arguments = arguments
             bProcess2.Start()
@@ -307,7 +306,7 @@ Public Class DownloadApplication
             arguments = " -Sign " & QuoteArgument(deployApplicationManifest) & " -CertFile " & QuoteArgument(ClickOncePfxPath)
 
             Dim bProcess3 As New Process
-            bProcess3.StartInfo = New System.Diagnostics.ProcessStartInfo(deployPath & "\mage.exe")
+            bProcess3.StartInfo = New System.Diagnostics.ProcessStartInfo(mageExeFileName)
             'Build Arguments
             bProcess3.StartInfo.Arguments = arguments
             bProcess3.Start()
